@@ -7,7 +7,7 @@ Imports Data_Retrieval_Tool.DRTClass
 Class AllWindow
 
     Public Property DBfilePath As String
-    Public Property DBPassword As String = "DB_PASSWORD_PLACEHOLDER"
+    Public Property DBPassword As String = "<DB_PASSWORD>"
 
     ''' <summary>
     ''' Per-run results handed to PreservationWindow, reset at the start of each export. 上書き保存回数
@@ -635,7 +635,7 @@ Class AllWindow
         ' The source is read on its own connection with its password, leaving the window's Con
         ' untouched. The copy is opened without a password.
         Dim OriginalCon As New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;" & _
-                                               "Data Source=" & DBfilePath & ";Jet OLEDB:Database Password=DB_PASSWORD_PLACEHOLDER")
+                                               "Data Source=" & DBfilePath & ";Jet OLEDB:Database Password=" & DBPassword)
         OriginalCon.Open()
         Dim OriginalCmd As New OleDbCommand
         OriginalCmd.Connection = OriginalCon

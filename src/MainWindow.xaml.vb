@@ -14,7 +14,7 @@ Public Class MainWindow
             DBfilePath, DBPassword)
         End Get
     End Property
-    Property DBPassword As String = "DB_PASSWORD_PLACEHOLDER"
+    Property DBPassword As String = "<DB_PASSWORD>"
 
     Private Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' Any failure here, such as a wrong path or password, skips every remaining check, so

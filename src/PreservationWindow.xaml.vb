@@ -31,9 +31,6 @@ Public Class PreservationWindow
             保存ファイルテキスト.Text = "新規追加のファイル ：" & 新規保存回数 & "件"
             上書きファイルテキスト.Text = "上書きされたファイル：" & 上書き保存回数 & "件"
 
-            'バインド
-            Me.DataContext = Me
-
             'リスト作成
             Files = New ObservableCollection(Of FileInformation)
 
@@ -42,6 +39,9 @@ Public Class PreservationWindow
                 'データリソースへ保存
                 Files.Add(New FileInformation() With {.Name = 保存ファイル名リスト(i), .Processing = 保存状態リスト(i)})
             Next
+
+            'バインド
+            Me.DataContext = Me
 
         Catch ex As Exception
             ログ出力(ex)

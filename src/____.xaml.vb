@@ -13,7 +13,7 @@ Public Class OrganWindow
 
     Private _DBfilePath As String
 
-    Private _DBPassword As String = "YOUR_DB_PASSWORD"
+    Private _DBPassword As String = "<DB_PASSWORD>"
 
     Private _総保存回数 As Integer = 0
 
