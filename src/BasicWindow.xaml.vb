@@ -41,14 +41,14 @@ Public Class BasicWindow
         " ORDER BY 基本台帳２.名前ID"
 
     Private Sub Excel出力ボタン_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Excel出力ボタン.Click
-        取り出し(ExcelStr, "Excel", ".xlsx")
+        取り出し(ExcelStr, "Excel", ".xlsx", AddressOf Excel書き出し)
     End Sub
 
     Private Sub CSV出力ボタン_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles CSV出力ボタン.Click
-        取り出し(CSVStr, "CSV", ".csv")
+        取り出し(CSVStr, "CSV", ".csv", AddressOf CSV書き出し)
     End Sub
 
-    Private Sub 取り出し(ByVal SQL As String, ByVal 形式 As String, ByVal 拡張子 As String)
+    Private Sub 取り出し(ByVal SQL As String, ByVal 形式 As String, ByVal 拡張子 As String, ByVal 書き出し As Action(Of String))
         Try
             ErrorFlag = False
             Dim 復旧可Flag As Boolean = True
@@ -81,13 +81,15 @@ Public Class BasicWindow
                             da.Fill(DT)
                         End Using
                     End Using
+                    ' The maximum is the last row index, so the final row shows 100%.
+                    Me.PB.Maximum = DT.Rows.Count - 1
 
                     Dim StartFileName As String = "基本情報_" & dateStr & "_名簿活用DB" & 拡張子
                     Dim FileName As String = 指定フォルダ.SelectedPath & "\" & StartFileName
 
                     If File.Exists(FileName) Then
                         Try
-                            ファイル書き出し(FileName, 拡張子)
+                            書き出し(FileName)
                             保存状態リスト.Add("上書き")
                             Me.上書き保存回数 += 1
                         Catch ex As Exception
@@ -95,7 +97,7 @@ Public Class BasicWindow
                             MessageBox.Show(FileName & vbCrLf & "同名の" & 形式 & "ファイルが開いています。" & vbCrLf & 形式 & "ファイルを閉じてから取り出してください。", "上書きエラー")
                         End Try
                     Else
-                        ファイル書き出し(FileName, 拡張子)
+                        書き出し(FileName)
                         保存状態リスト.Add("新規")
                     End If
                     保存ファイル名リスト.Add(StartFileName)
@@ -118,14 +120,6 @@ Public Class BasicWindow
             取り出しボタンクリック前()
             ErrorFlag = True
         End Try
-    End Sub
-
-    Private Sub ファイル書き出し(ByVal 保存先 As String, ByVal 拡張子 As String)
-        If 拡張子 = ".csv" Then
-            CSV書き出し(保存先)
-        Else
-            Excel書き出し(保存先)
-        End If
     End Sub
 
     ''' <summary>
@@ -159,12 +153,8 @@ Public Class BasicWindow
         End Using
     End Sub
 
-    ''' <summary>
-    ''' The maximum is the last row index, so the final row shows 100%.
-    ''' </summary>
     Private Sub 進捗表示(ByVal r As Integer)
         UIUpdate()
-        Me.PB.Maximum = DT.Rows.Count - 1
         Me.PB.Value = r
         Me.lblPB.Content = Math.Round(Me.PB.Value / (DT.Rows.Count - 1) * 100).ToString & "%"
     End Sub
