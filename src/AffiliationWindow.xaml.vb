@@ -158,6 +158,7 @@ Public Class AffiliationWindow
                                     ' This adapter is bound to the Using-scoped Con, not the
                                     ' class-level Con property it shadows.
                                     DA = New OleDbDataAdapter(sql, Con)
+                                    DT.Clear()
                                     DA.Fill(DT)
 
                                     If DT.Rows.Count > 0 Then

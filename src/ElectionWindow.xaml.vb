@@ -369,6 +369,7 @@ Public Class ElectionWindow
                                     ' This replaces the field DA. On the next click,
                                     ' DA.SelectCommand = Cmd is set on this adapter.
                                     DA = New OleDbDataAdapter(sql_宛名, con)
+                                    DT.Clear()
                                     DA.Fill(DT)
                                     ' A sheet is added and the path is set only when the candidate
                                     ' has rows. A candidate with no rows adds nothing. excelファイルパス
@@ -602,6 +603,7 @@ Public Class ElectionWindow
                                     sql_宛名 = sql_宛名 & " WHERE 選対.選挙ID = " & 選挙名_選挙id_list(選挙インデックス)
                                     sql_宛名 = sql_宛名 & " ORDER BY 基本台帳２.名前ID"
                                     DA = New OleDbDataAdapter(sql_宛名, con)
+                                    DT.Clear()
                                     DA.Fill(DT)
 
                                     If DT.Rows.Count > 0 Then

@@ -429,6 +429,7 @@ Public Class OrganWindow
 
                                         'DataTableに取り込む
 
+                                        DT.Clear()
                                         DA.Fill(DT)
 
                                         'テーブルに情報があればif文実行
@@ -715,6 +716,7 @@ Public Class OrganWindow
                                     DA = New OleDbDataAdapter(sqlstr, C)
 
                                     'DataTableに取り込む
+                                    DT.Clear()
                                     DA.Fill(DT)
 
                                     If DT.Rows.Count > 0 Then
