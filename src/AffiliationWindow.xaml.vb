@@ -205,6 +205,9 @@ Public Class AffiliationWindow
                                     ' Clearing its rows here stops the next Fill from adding to
                                     ' the previous organisation's rows.
                                     DT.Clear()
+                                    ' The organisation's query returned no rows, so there is no
+                                    ' sheet and no path, and no file is saved.
+                                    If 変換前名 = "" Then GoTo 次の組織
 
                                     '事前に同名のファイルが存在するか確認し、存在する場合上書き保存し、しない場合新規保存する
                                     If File.Exists(変換前名) = True Then
@@ -231,7 +234,7 @@ Public Class AffiliationWindow
                                     'すべての組織で所属がない場合何も保存しない
                                     xlPackage = Nothing
                                 End If
-
+次の組織:
                                 K += 1 '組織台帳リストのカウント用
                             Next
 
@@ -317,7 +320,7 @@ Public Class AffiliationWindow
                         For J As Integer = 0 To DT.Rows.Count - 1
                             UIUpdate()
                             PB.Value = J
-                            lblPB.Content = Math.Round(PB.Value / (DT.Rows.Count - 1) * 100).ToString + "%"
+                            lblPB.Content = Math.Round(If(DT.Rows.Count = 1, 1, PB.Value / (DT.Rows.Count - 1)) * 100).ToString + "%"
 
                             'DT.Columns.Count列分ループし、書き込み
                             For I As Integer = 0 To DT.Columns.Count - 1

@@ -403,6 +403,9 @@ Class AllWindow
                                 上書き保存回数 += 1
                             Catch ex As Exception
                                 ErrorFlag = True
+                                ' CSV取り出し did not reach its reset, so DT is replaced here before
+                                ' the next table's Fill.
+                                DT = New DataTable
                                 MessageBox.Show(保存先ファイルパス & vbCrLf & "同名のCSVファイルが開いています。" & vbCrLf & "CSVファイルを閉じてから取り出してください。", "上書きエラー")
                             End Try
                         Else
@@ -591,6 +594,10 @@ Class AllWindow
                             上書き保存回数 += 1
                         Catch ex As Exception
                             ErrorFlag = True
+                            ' A failed copy skips the Close above, and a failed fill leaves its
+                            ' rows in DT; both are released here.
+                            AccessCon.Close()
+                            DT = New DataTable
                             MessageBox.Show(保存先ファイルパス & vbCrLf & "同名のAccessファイルが開いています。" & vbCrLf & "Accessファイルを閉じてから取り出してください。", "上書きエラー")
                         End Try
                     Else
@@ -980,8 +987,10 @@ Class AllWindow
 #Region "エラーが出た時のボタンの有効化"
     ''' <summary>
     ''' Same state as 取り出しボタンクリック前, used after an exception so the buttons are not left disabled.
+    ''' DT is replaced too, because a table that failed partway keeps its rows and columns.
     ''' </summary>
     Private Sub エラー時復旧()
+        DT = New DataTable
         PB.Value = 0
         PB.Minimum = 0
         PB.Maximum = 100

@@ -156,7 +156,7 @@ Public Class BasicWindow
     Private Sub 進捗表示(ByVal r As Integer)
         UIUpdate()
         Me.PB.Value = r
-        Me.lblPB.Content = Math.Round(Me.PB.Value / (DT.Rows.Count - 1) * 100).ToString & "%"
+        Me.lblPB.Content = Math.Round(If(DT.Rows.Count = 1, 1, Me.PB.Value / (DT.Rows.Count - 1)) * 100).ToString & "%"
     End Sub
 
     ''' <summary>

@@ -397,10 +397,11 @@ Public Class ElectionWindow
 
                                         ' 候補者名_list has one more entry than 候補者_候補者id_list because
                                         ' it starts with a placeholder at index 0. That
-                                        ' placeholder is set to "候補者なし" before the loop.
+                                        ' placeholder is set to "候補者なし" before the loop, so the
+                                        ' candidate's own name is one index further on.
                                         ' Worksheets.Add rejects a name already in the workbook,
                                         ' so the candidate ID in the name keeps sheets distinct.
-                                        Dim sheetname As String = 候補者_候補者id_list(select_Length_Index) & "_" & 候補者名_list(select_Length_Index)
+                                        Dim sheetname As String = 候補者_候補者id_list(select_Length_Index) & "_" & 候補者名_list(select_Length_Index + 1)
                                         Dim ws As ExcelWorksheet = excelp.Workbook.Worksheets.Add(sheetname)
 
                                         'エクセルシート記載処理*************************************************
@@ -430,6 +431,9 @@ Public Class ElectionWindow
                                 Next
 
                                 '---------------------| エクセルファイル保存処理 [Begin] |---------------------
+                                ' No candidate of this election had rows, so there is no sheet and
+                                ' no path, and no file is saved.
+                                If excelファイルパス = "" Then GoTo 次の選挙
 
                                 If File.Exists(excelファイルパス) Then
                                     '--------------------------------------------------------------------------------------------------------------
@@ -640,6 +644,9 @@ Public Class ElectionWindow
                                     ' DT is cleared before the save so that the next election's
                                     ' Fill starts empty, whether or not a sheet was written.
                                     DT.Clear()
+                                    ' The election's query returned no rows, so there is no sheet
+                                    ' and no path, and no file is saved.
+                                    If excelファイルパス = "" Then GoTo 選挙分割_次の選挙
 
                                     '---------------------| エクセルファイル保存処理 [Begin] |---------------------
                                     If File.Exists(excelファイルパス) Then
@@ -670,7 +677,7 @@ Public Class ElectionWindow
                                     excelp = Nothing
                                     保存ファイル名リスト.Add(excelファイルパス_一覧用)
                                     総保存回数 = 総保存回数 + 1
-
+選挙分割_次の選挙:
                                     選挙インデックス += 1
                                 Else
                                     excelp = Nothing
@@ -752,7 +759,7 @@ Public Class ElectionWindow
                         For j As Integer = 0 To DT.Rows.Count - 1
                             UIUpdate()
                             PB.Value = j
-                            lblPB.Content = (Math.Round(PB.Value / (DT.Rows.Count - 1) * 100)).ToString & "%"
+                            lblPB.Content = (Math.Round(If(DT.Rows.Count = 1, 1, PB.Value / (DT.Rows.Count - 1)) * 100)).ToString & "%"
 
                             For k As Integer = 0 To DT.Columns.Count - 1
                                 ws.Cells(j + 2, k + 1).Value = DT.Rows(j).ItemArray(k).ToString

@@ -102,7 +102,7 @@ Public Class FudemameWindow
                         Me.PB.Value = r
                         ' Example: row index 49 of 100 rows gives 49 / 99 * 100 = 49.49, shown as
                         ' 49%.
-                        Me.lblPB.Content = Math.Round(Me.PB.Value / (DT.Rows.Count - 1) * 100).ToString & "%"
+                        Me.lblPB.Content = Math.Round(If(DT.Rows.Count = 1, 1, Me.PB.Value / (DT.Rows.Count - 1)) * 100).ToString & "%"
                         For c As Integer = 0 To DT.Columns.Count - 1
                             ' Every value is written as text, and DBNull becomes an empty string.
                             Sheet.Cells(r + 2, c + 1).Value = DT.Rows(r).ItemArray(c).ToString
@@ -272,7 +272,7 @@ Public Class FudemameWindow
         For Each Row As DataRow In Me.DT.Rows
             UIUpdate()
             Me.PB.Value = r
-            Me.lblPB.Content = Math.Round(Me.PB.Value / (DT.Rows.Count - 1) * 100).ToString & "%"
+            Me.lblPB.Content = Math.Round(If(DT.Rows.Count = 1, 1, Me.PB.Value / (DT.Rows.Count - 1)) * 100).ToString & "%"
 
             For c = 0 To ColumnCount - 1
                 Dim field As [String] = Row(c).ToString()

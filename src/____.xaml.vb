@@ -450,7 +450,7 @@ Public Class OrganWindow
                                             ' built without the cut, so with a long folder path
                                             ' the summary can list a longer name than the file on
                                             ' disk.
-                                            Dim Filepass As String = FolderDlg.SelectedPath & "\機関紙情報_" & dtmstr & "_" & 機関紙IDList(k).ToString & "_" & 機関紙名List(k)
+                                            Dim Filepass As String = FolderDlg.SelectedPath & "\機関紙情報_" & dtmstr & "_" & 機関紙IDList(k).ToString & "_" & 機関紙名List(k + 1)
                                             'ファイルパス一旦代入
                                             If Filepass.Length > 212 Then
                                                 Filepass = Filepass.Remove(212)
@@ -458,7 +458,7 @@ Public Class OrganWindow
                                             'ファイル名リスト
                                             Filename = Filepass & ".xlsx"
                                             'ショートネームファイル名リスト
-                                            shortname = "機関紙情報_" & dtmstr & "_" & 機関紙IDList(k).ToString & "_" & 機関紙名List(k) & ".xlsx"
+                                            shortname = "機関紙情報_" & dtmstr & "_" & 機関紙IDList(k).ToString & "_" & 機関紙名List(k + 1) & ".xlsx"
                                             'シートの名前
                                             Dim FolderName As String = 購読区分List(z) & "_" & 購読区分内容List(z)
 
@@ -501,8 +501,8 @@ Public Class OrganWindow
                                     z += 1
                                 Next
 
-                                '機関紙IDが存在する時だけ保存する
-                                If 購読内容_機関紙ID_List.Contains(機関紙IDList(k)) Then
+                                '機関紙IDが存在し、シートが書かれた時だけ保存する
+                                If 購読内容_機関紙ID_List.Contains(機関紙IDList(k)) AndAlso Filename <> "" Then
 
                                     'Fileが存在していたら
                                     If IO.File.Exists(Filename) Then
@@ -725,7 +725,7 @@ Public Class OrganWindow
                                         Dim dtmnow As DateTime = DateTime.Now
                                         Dim dtmstr As String = dtmnow.ToString("yyyyMMdd(ddd)")
 
-                                        Dim Filepass As String = FolderDlg.SelectedPath & "\機関紙情報_" & dtmstr & "_" & 機関紙IDList(k).ToString & "_" & 機関紙名List(k)
+                                        Dim Filepass As String = FolderDlg.SelectedPath & "\機関紙情報_" & dtmstr & "_" & 機関紙IDList(k).ToString & "_" & 機関紙名List(k + 1)
                                         'ファイルパス一旦代入
                                         If Filepass.Length > 212 Then
                                             Filepass = Filepass.Remove(212)
@@ -733,7 +733,7 @@ Public Class OrganWindow
                                         'ファイル名リスト
                                         Filename = Filepass & ".xlsx"
                                         'ショートネームファイル名リスト
-                                        shortname = "機関紙情報_" & dtmstr & "_" & 機関紙IDList(k).ToString & "_" & 機関紙名List(k) & ".xlsx"
+                                        shortname = "機関紙情報_" & dtmstr & "_" & 機関紙IDList(k).ToString & "_" & 機関紙名List(k + 1) & ".xlsx"
                                         'シートの名前
                                         Dim FolderName As String = "Sheet1"
 
@@ -759,6 +759,9 @@ Public Class OrganWindow
                                     'DataTableの消去
                                     DT.Clear()
 
+                                    ' The newspaper's query returned no rows, so there is no sheet
+                                    ' and no path, and no file is saved.
+                                    If Filename = "" Then GoTo 次の機関紙
 
                                     'Fileが存在していたら
                                     If IO.File.Exists(Filename) Then
@@ -800,7 +803,7 @@ Public Class OrganWindow
 
                                     保存ファイル名リスト.Add(shortname)
                                     総保存回数 += 1
-
+次の機関紙:
                                     k += 1
 
                                 Else
@@ -913,7 +916,7 @@ Public Class OrganWindow
 
                             DRTClass.UIUpdate()
                             PB.Value = j
-                            lblPB.Content = Math.Round((PB.Value / (DT.Rows.Count - 1) * 100)).ToString + "%"
+                            lblPB.Content = Math.Round((If(DT.Rows.Count = 1, 1, PB.Value / (DT.Rows.Count - 1)) * 100)).ToString + "%"
                             'Excelに書き込む
                             For i = 0 To DT.Columns.Count() - 1
                                 sheet.Cells(j + 2, i + 1).Value = DT.Rows(j).ItemArray(i).ToString
