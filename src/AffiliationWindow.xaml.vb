@@ -143,7 +143,7 @@ Public Class AffiliationWindow
                                 'EPPlus用
                                 Dim xlPackage As New ExcelPackage
                                 'PCへの書込
-                                Dim 変換前名 As String = ""
+                                Dim 選択Excelパス As String = ""
                                 Dim ファイル名 As String = ""
                                 ' K indexes 組織ID件数List and ファイル名List by position, so both reads of
                                 ' 組織 must return rows in the same order. Each list skips null
@@ -179,7 +179,7 @@ Public Class AffiliationWindow
                                         If FileName.Length > 213 Then
                                             FileName = FileName.Remove(213)
                                         End If
-                                        変換前名 = FileName & ".xlsx"
+                                        選択Excelパス = FileName & ".xlsx"
                                         ファイル名 = "所属情報_" & 日付 & "_" & 組織ID件数List(K).ToString & "_" & ファイル名List(K) & ".xlsx"
 
                                         Dim ExWs As ExcelWorksheet = xlPackage.Workbook.Worksheets.Add("Sheet1")
@@ -207,23 +207,23 @@ Public Class AffiliationWindow
                                     DT.Clear()
                                     ' The organisation's query returned no rows, so there is no
                                     ' sheet and no path, and no file is saved.
-                                    If 変換前名 = "" Then GoTo 次の組織
+                                    If 選択Excelパス = "" Then GoTo 次の組織
 
                                     '事前に同名のファイルが存在するか確認し、存在する場合上書き保存し、しない場合新規保存する
-                                    If File.Exists(変換前名) = True Then
+                                    If File.Exists(選択Excelパス) = True Then
                                         '上書き保存
                                         Try
-                                            Dim xlFinfo As New FileInfo(変換前名)
+                                            Dim xlFinfo As New FileInfo(選択Excelパス)
                                             xlPackage.SaveAs(xlFinfo)
                                             保存状態リスト.Add("上書き")
                                             上書き保存回数 += 1
                                         Catch ex As System.Exception
                                             ErrorFlag = True
-                                            MessageBox.Show(変換前名 + Chr(13) + Chr(10) + "同名のExcelファイルが開いています。" + Chr(13) + Chr(10) + "Excelファイルを閉じてから取り出してください。", "上書きエラー")
+                                            MessageBox.Show(選択Excelパス + Chr(13) + Chr(10) + "同名のExcelファイルが開いています。" + Chr(13) + Chr(10) + "Excelファイルを閉じてから取り出してください。", "上書きエラー")
                                         End Try
                                     Else
                                         '新規保存
-                                        Dim xlFinfo As New FileInfo(変換前名)
+                                        Dim xlFinfo As New FileInfo(選択Excelパス)
                                         xlPackage.SaveAs(xlFinfo)
                                         保存状態リスト.Add("新規")
                                     End If

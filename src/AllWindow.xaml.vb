@@ -40,7 +40,7 @@ Class AllWindow
         End Get
     End Property
 
-    Private Sub BulkSaveWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+    Private Sub AllWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Try
             'データベースを開く
             Con.ConnectionString = ConnectionString
@@ -171,9 +171,9 @@ Class AllWindow
                             DA.Fill(DT)
                             ' Each table gets a sheet named by テーブル名(i); these names must stay
                             ' distinct and within Excel's 31-character sheet-name limit.
-                            Dim workSheets As ExcelWorksheet = ExcelBook.Workbook.Worksheets.Add(テーブル名(i))
+                            Dim workSheet As ExcelWorksheet = ExcelBook.Workbook.Worksheets.Add(テーブル名(i))
                             For DTColumn As Integer = 0 To DT.Columns.Count - 1
-                                workSheets.Cells(1, DTColumn + 1).Value = DT.Columns.Item(DTColumn).ColumnName
+                                workSheet.Cells(1, DTColumn + 1).Value = DT.Columns.Item(DTColumn).ColumnName
                             Next
                             For DTRow As Integer = 0 To DT.Rows.Count - 1
                                 For DTColumn As Integer = 0 To DT.Columns.Count - 1
@@ -181,10 +181,10 @@ Class AllWindow
                                     ' and dates land as strings and nulls as empty cells. Row 1
                                     ' holds the headers, so data starts at row 2 (EPPlus cells are
                                     ' 1-based).
-                                    workSheets.Cells(DTRow + 2, DTColumn + 1).Value = DT.Rows(DTRow).ItemArray(DTColumn).ToString
+                                    workSheet.Cells(DTRow + 2, DTColumn + 1).Value = DT.Rows(DTRow).ItemArray(DTColumn).ToString
                                 Next
                             Next
-                            workSheets = Nothing
+                            workSheet = Nothing
                             ' Fill appends to DT, so a fresh table is needed before the next
                             ' query; otherwise the previous table's rows and columns would carry
                             ' over.
@@ -279,13 +279,13 @@ Class AllWindow
                             Dim 日付 As String = day.ToString("yyyyMMdd(ddd)")
                             保存先ファイルパス = FBD.SelectedPath & "\" & 日付 & "_" & テーブル名(i) & ".xlsx"
                             保存先ファイル名 = 日付 & "_" & テーブル名(i) & ".xlsx"
-                            Dim workSheets As ExcelWorksheet = ExcelBook.Workbook.Worksheets.Add("Sheet1")
+                            Dim workSheet As ExcelWorksheet = ExcelBook.Workbook.Worksheets.Add("Sheet1")
                             For DTColumn As Integer = 0 To DT.Columns.Count - 1
-                                workSheets.Cells(1, DTColumn + 1).Value = DT.Columns.Item(DTColumn).ColumnName
+                                workSheet.Cells(1, DTColumn + 1).Value = DT.Columns.Item(DTColumn).ColumnName
                             Next
                             For DTRow As Integer = 0 To DT.Rows.Count - 1
                                 For DTColumn As Integer = 0 To DT.Columns.Count - 1
-                                    workSheets.Cells(DTRow + 2, DTColumn + 1).Value = DT.Rows(DTRow).ItemArray(DTColumn).ToString
+                                    workSheet.Cells(DTRow + 2, DTColumn + 1).Value = DT.Rows(DTRow).ItemArray(DTColumn).ToString
                                 Next
                             Next
 
@@ -307,7 +307,7 @@ Class AllWindow
                             End If
 
                             ''メモリの解放
-                            workSheets = Nothing
+                            workSheet = Nothing
                             ExcelBook = Nothing
 
                             ' Fill appends to DT, so it is replaced before the next table.

@@ -18,12 +18,12 @@ Partial Public Class BackupMessageWindow
         Try
             If Me.同意チェックボックス.IsChecked = True Then
                 Me.Hide()
-                Dim MW As New LoginWindow
-                If MW.Canceled Then
+                Dim LW As New LoginWindow
+                If LW.Canceled Then
                     System.Windows.MessageBox.Show("ファイルは開かれませんでした", "ファイル選択について")
                     End
                 End If
-                MW.Show()
+                LW.Show()
                 Me.Close()
                 Return
             Else

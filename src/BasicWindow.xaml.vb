@@ -51,7 +51,7 @@ Public Class BasicWindow
     Private Sub 取り出し(ByVal SQL As String, ByVal 形式 As String, ByVal 拡張子 As String, ByVal 書き出し As Action(Of String))
         Try
             ErrorFlag = False
-            Dim 復旧可Flag As Boolean = True
+            Dim UpdateFlag As Boolean = True
             Dim 指定フォルダ As New System.Windows.Forms.FolderBrowserDialog
             指定フォルダ.Description = "保存するフォルダを指定してください。"
             指定フォルダ.RootFolder = System.Environment.SpecialFolder.Desktop
@@ -60,12 +60,12 @@ Public Class BasicWindow
             If 指定フォルダ.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
                 If Directory.EnumerateFileSystemEntries(指定フォルダ.SelectedPath).Any() Then
                     If UpdateFileMsg() = MessageBoxResult.Yes Then
-                        復旧可Flag = True
+                        UpdateFlag = True
                     Else
-                        復旧可Flag = False
+                        UpdateFlag = False
                     End If
                 End If
-                If 復旧可Flag Then
+                If UpdateFlag Then
                     総保存回数 = 0
                     上書き保存回数 = 0
                     保存ファイル名リスト = New List(Of String)

@@ -150,7 +150,7 @@ Public Class ElectionWindow
         '書き出し
         Try
             ErrorFlag = False
-            Dim yes As Boolean = True
+            Dim UpdateFlag As Boolean = True
             If 選挙候補者分割ラジオボタン.IsChecked = True Then
                 'フォルダブラウザーダイアログボックスの作成と設定 ****************************
                 Dim フォルダ選択ダイアログボックス As New System.Windows.Forms.FolderBrowserDialog
@@ -170,12 +170,12 @@ Public Class ElectionWindow
                     ' database.
                     If Directory.EnumerateFileSystemEntries(フォルダ選択ダイアログボックス.SelectedPath).Any Then
                         If UpdateFileMsg() = MessageBoxResult.Yes Then
-                            yes = True
+                            UpdateFlag = True
                         Else
-                            yes = False
+                            UpdateFlag = False
                         End If
                     End If
-                    If yes Then
+                    If UpdateFlag Then
                         Dim 選挙id_ds As New DataSet
                         Dim 選挙名_ds As New DataSet
                         Dim 候補者id_ds As New DataSet
@@ -323,10 +323,10 @@ Public Class ElectionWindow
                             ' elections, the third shows 3 / 4 * 100 = 75%, and the last shows
                             ' 100%.
                             PB.Maximum = 選挙id_ds.Tables(0).Rows.Count
-                            Dim select_Start_Index As Integer = 0
-                            Dim select_Length_Index As Integer = 0
+                            Dim 選挙インデックス As Integer = 0
+                            Dim 候補者インデックス As Integer = 0
 
-                            ' Each outer pass is one election. select_Start_Index always equals i
+                            ' Each outer pass is one election. 選挙インデックス always equals i
                             ' and indexes 選挙id_list and 選挙名_list together. The loop bound is the
                             ' DataSet row count while those lists skip null IDs, so the pairing
                             ' holds only when no ID is null and both SELECTs return rows in the
@@ -335,10 +335,10 @@ Public Class ElectionWindow
                                 Dim excelp As ExcelPackage = New ExcelPackage()
                                 Dim excelファイルパス As String = ""
                                 Dim excelファイルパス_一覧用 As String = ""
-                                select_Length_Index = 0
+                                候補者インデックス = 0
 
                                 ' Each inner pass is one candidate in 候補者 row order.
-                                ' select_Length_Index always equals j, and it is reset to zero for
+                                ' 候補者インデックス always equals j, and it is reset to zero for
                                 ' each election at the line above.
                                 For j As Integer = 0 To 候補者id_ds.Tables(0).Rows.Count - 1
 
@@ -347,7 +347,7 @@ Public Class ElectionWindow
                                     lblPB.Content = (Math.Round(PB.Value / 選挙id_ds.Tables(0).Rows.Count * 100)).ToString & "%"
 
                                     '選対に登録のない選挙は保存せずに次の選挙へ
-                                    If Not 選対_選挙id_list.Contains(選挙id_list(select_Start_Index)) Then
+                                    If Not 選対_選挙id_list.Contains(選挙id_list(選挙インデックス)) Then
                                         ' This leaves the candidate loop for this election. No
                                         ' file is saved and nothing is added to the summary lists,
                                         ' but the jump lands before the index step, so the
@@ -361,9 +361,9 @@ Public Class ElectionWindow
                                     ' nested joins to be parenthesised.
                                     sql_宛名 = "SELECT " & CS基本台帳 & CS選対
                                     sql_宛名 = sql_宛名 & " FROM (((((((" & IJ市町村コード & IJ選対
-                                    sql_宛名 = sql_宛名 & " WHERE 選対.選挙ID = " & 選挙id_list(select_Start_Index)
+                                    sql_宛名 = sql_宛名 & " WHERE 選対.選挙ID = " & 選挙id_list(選挙インデックス)
 
-                                    sql_宛名 = sql_宛名 & " AND 選対.候補者ID = " & 候補者_候補者id_list(select_Length_Index)
+                                    sql_宛名 = sql_宛名 & " AND 選対.候補者ID = " & 候補者_候補者id_list(候補者インデックス)
 
                                     sql_宛名 = sql_宛名 & " ORDER BY 基本台帳２.名前ID"
                                     ' This replaces the field DA. On the next click,
@@ -383,7 +383,7 @@ Public Class ElectionWindow
                                         Dim 年月日 As String = 日付.ToString("yyyyMMdd(ddd)")
 
                                         excelファイルパス = フォルダ選択ダイアログボックス.SelectedPath &
-                                                        "\選挙情報_" & 年月日 & "_" & 選挙id_list(select_Start_Index).ToString & "_" & 選挙名_list(select_Start_Index)
+                                                        "\選挙情報_" & 年月日 & "_" & 選挙id_list(選挙インデックス).ToString & "_" & 選挙名_list(選挙インデックス)
                                         ' The path is cut before the extension is added, so the
                                         ' full name is at most 218 characters. For example, 250
                                         ' characters are cut to 213, and ".xlsx" adds 5. The name
@@ -393,7 +393,7 @@ Public Class ElectionWindow
                                             excelファイルパス = excelファイルパス.Remove(213)
                                         End If
                                         excelファイルパス = excelファイルパス & ".xlsx"
-                                        excelファイルパス_一覧用 = "選挙情報_" & 年月日 & "_" & 選挙id_list(select_Start_Index).ToString & "_" & 選挙名_list(select_Start_Index) & ".xlsx"
+                                        excelファイルパス_一覧用 = "選挙情報_" & 年月日 & "_" & 選挙id_list(選挙インデックス).ToString & "_" & 選挙名_list(選挙インデックス) & ".xlsx"
 
                                         ' 候補者名_list has one more entry than 候補者_候補者id_list because
                                         ' it starts with a placeholder at index 0. That
@@ -401,7 +401,7 @@ Public Class ElectionWindow
                                         ' candidate's own name is one index further on.
                                         ' Worksheets.Add rejects a name already in the workbook,
                                         ' so the candidate ID in the name keeps sheets distinct.
-                                        Dim sheetname As String = 候補者_候補者id_list(select_Length_Index) & "_" & 候補者名_list(select_Length_Index + 1)
+                                        Dim sheetname As String = 候補者_候補者id_list(候補者インデックス) & "_" & 候補者名_list(候補者インデックス + 1)
                                         Dim ws As ExcelWorksheet = excelp.Workbook.Worksheets.Add(sheetname)
 
                                         'エクセルシート記載処理*************************************************
@@ -427,7 +427,7 @@ Public Class ElectionWindow
                                     ' would also contain this candidate's rows. Clear keeps the
                                     ' columns from the first Fill.
                                     DT.Clear()
-                                    select_Length_Index += 1
+                                    候補者インデックス += 1
                                 Next
 
                                 '---------------------| エクセルファイル保存処理 [Begin] |---------------------
@@ -468,14 +468,14 @@ Public Class ElectionWindow
                                 総保存回数 = 総保存回数 + 1
 次の選挙:
                                 excelp = Nothing
-                                select_Start_Index += 1
+                                選挙インデックス += 1
                             Next
 
 
                             ' Because ErrorFlag is reset at the start of each click, one failed
                             ' overwrite anywhere in the run suppresses the summary for all files
                             ' saved before and after it.
-                            If ErrorFlag = False And yes = True Then
+                            If ErrorFlag = False And UpdateFlag = True Then
                                 Dim w As New PreservationWindow With
                                 {.保存ファイル名リスト = 保存ファイル名リスト,
                                     .保存状態リスト = 保存状態リスト,
@@ -505,12 +505,12 @@ Public Class ElectionWindow
                 If フォルダ選択ダイアログボックス.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
                     If Directory.EnumerateFileSystemEntries(フォルダ選択ダイアログボックス.SelectedPath).Any Then
                         If UpdateFileMsg() = MessageBoxResult.Yes Then
-                            yes = True
+                            UpdateFlag = True
                         Else
-                            yes = False
+                            UpdateFlag = False
                         End If
                     End If
-                    If yes Then
+                    If UpdateFlag Then
 
                         Dim 選対_選挙id_ds As New DataSet
                         Dim 選挙名_選挙id_ds As New DataSet
@@ -685,7 +685,7 @@ Public Class ElectionWindow
                                 End If
                             Next
 
-                            If ErrorFlag = False And yes = True Then
+                            If ErrorFlag = False And UpdateFlag = True Then
                                 Dim w As New PreservationWindow With
                                 {.保存ファイル名リスト = 保存ファイル名リスト,
                                     .保存状態リスト = 保存状態リスト,
@@ -715,12 +715,12 @@ Public Class ElectionWindow
                 If フォルダ選択ダイアログボックス.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
                     If Directory.EnumerateFileSystemEntries(フォルダ選択ダイアログボックス.SelectedPath).Any Then
                         If UpdateFileMsg() = MessageBoxResult.Yes Then
-                            yes = True
+                            UpdateFlag = True
                         Else
-                            yes = False
+                            UpdateFlag = False
                         End If
                     End If
-                    If yes Then
+                    If UpdateFlag Then
                         Dim 日付 As Date = DateTime.Now
                         Dim 年月日 As String = 日付.ToString("yyyyMMdd(ddd)")
 
@@ -803,7 +803,7 @@ Public Class ElectionWindow
                         保存ファイル名リスト.Add(excelファイルパス_一覧用)
                         総保存回数 = 総保存回数 + 1
 
-                        If ErrorFlag = False And yes = True Then
+                        If ErrorFlag = False And UpdateFlag = True Then
                             Dim w As New PreservationWindow With
                                 {.保存ファイル名リスト = 保存ファイル名リスト,
                                     .保存状態リスト = 保存状態リスト,

@@ -41,7 +41,7 @@ Public Class FudemameWindow
     ''' <summary>
     ''' Sorting by 基本台帳２.名前ID keeps the row order the same from one export to the next.
     ''' </summary>
-    Private Property ConStr As String = _
+    Private Property SQLStr As String = _
         "SELECT " & CS筆まめ & " FROM " & _
         "(" & IJ市町村コード & LJ会社 & _
         " ORDER BY 基本台帳２.名前ID"
@@ -50,7 +50,7 @@ Public Class FudemameWindow
 
         Try
             ErrorFlag = False
-            Dim 復旧可Flag As Boolean = True
+            Dim UpdateFlag As Boolean = True
             Dim 指定フォルダ As New System.Windows.Forms.FolderBrowserDialog
             指定フォルダ.Description = "保存するフォルダを指定してください。"
             指定フォルダ.RootFolder = System.Environment.SpecialFolder.Desktop
@@ -61,12 +61,12 @@ Public Class FudemameWindow
                 ' entries.
                 If Directory.EnumerateFileSystemEntries(指定フォルダ.SelectedPath).Any() Then
                     If UpdateFileMsg() = MessageBoxResult.Yes Then
-                        復旧可Flag = True
+                        UpdateFlag = True
                     Else
-                        復旧可Flag = False
+                        UpdateFlag = False
                     End If
                 End If
-                If 復旧可Flag Then
+                If UpdateFlag Then
                     総保存回数 = 0
                     上書き保存回数 = 0
                     保存ファイル名リスト = New List(Of String)
@@ -80,7 +80,7 @@ Public Class FudemameWindow
                     Dim Sheet As ExcelWorksheet
 
                     Using con As New OleDbConnection(ConnectionString)
-                        Using da As New OleDbDataAdapter(ConStr, con)
+                        Using da As New OleDbDataAdapter(SQLStr, con)
                             ' DT is reused across clicks, and Fill appends rows, so old rows are
                             ' cleared first.
                             DT.Clear()
@@ -138,7 +138,7 @@ Public Class FudemameWindow
                     Me.総保存回数 += 1
 
                     ' The summary appears only when every save succeeded.
-                    If Not ErrorFlag And 復旧可Flag Then
+                    If Not ErrorFlag And UpdateFlag Then
                         Dim w As New PreservationWindow
                         w.保存ファイル名リスト = 保存ファイル名リスト
                         w.保存状態リスト = 保存状態リスト
@@ -160,7 +160,7 @@ Public Class FudemameWindow
     Private Sub CSV出力ボタン_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles CSV出力ボタン.Click
         Try
             ErrorFlag = False
-            Dim 復旧可Flag As Boolean = True
+            Dim UpdateFlag As Boolean = True
             Dim 指定フォルダ As New System.Windows.Forms.FolderBrowserDialog
             指定フォルダ.Description = "保存するフォルダを指定してください。"
             指定フォルダ.RootFolder = System.Environment.SpecialFolder.Desktop
@@ -172,12 +172,12 @@ Public Class FudemameWindow
                     Dim Result As MessageBoxResult = UpdateFileMsg()
 
                     If Result = MessageBoxResult.Yes Then
-                        復旧可Flag = True
+                        UpdateFlag = True
                     ElseIf Result = MessageBoxResult.No Then
-                        復旧可Flag = False
+                        UpdateFlag = False
                     End If
                 End If
-                If 復旧可Flag Then
+                If UpdateFlag Then
                     総保存回数 = 0
                     上書き保存回数 = 0
                     保存ファイル名リスト = New List(Of String)
@@ -187,7 +187,7 @@ Public Class FudemameWindow
                     Dim dateStr As String = nowTime.ToString("yyyyMMdd(ddd)")
 
                     Using con As New OleDbConnection(ConnectionString)
-                        Using da As New OleDbDataAdapter(ConStr, con)
+                        Using da As New OleDbDataAdapter(SQLStr, con)
                             DT.Clear()
                             da.Fill(DT)
                         End Using
@@ -212,7 +212,7 @@ Public Class FudemameWindow
                     保存ファイル名リスト.Add(xlsStartFileName)
                     Me.総保存回数 += 1
 
-                    If Not ErrorFlag And 復旧可Flag Then
+                    If Not ErrorFlag And UpdateFlag Then
                         Dim w As New PreservationWindow
                         w.保存ファイル名リスト = 保存ファイル名リスト
                         w.保存状態リスト = 保存状態リスト
@@ -239,7 +239,7 @@ Public Class FudemameWindow
         Dim ColumnCount As Integer = Me.DT.Columns.Count
         ' A comma is written only after columns before the last one, so lines have no trailing
         ' comma.
-        Dim ColumnCountLimta As Integer = ColumnCount - 1
+        Dim LastColumnIndex As Integer = ColumnCount - 1
 
         '出力
         For g = 0 To ColumnCount - 1
@@ -260,7 +260,7 @@ Public Class FudemameWindow
 
             sw.Write(Caption)
 
-            If ColumnCountLimta > g Then
+            If LastColumnIndex > g Then
                 sw.Write(","c)
             End If
         Next
@@ -275,7 +275,7 @@ Public Class FudemameWindow
             Me.lblPB.Content = Math.Round(If(DT.Rows.Count = 1, 1, Me.PB.Value / (DT.Rows.Count - 1)) * 100).ToString & "%"
 
             For c = 0 To ColumnCount - 1
-                Dim field As [String] = Row(c).ToString()
+                Dim field As String = Row(c).ToString()
                 ' Data fields follow the same quoting rule as the headers.
                 If field.IndexOf(""""c) > -1 OrElse _
                     field.IndexOf(","c) > -1 OrElse _
@@ -291,7 +291,7 @@ Public Class FudemameWindow
 
                 sw.Write(field)
 
-                If ColumnCountLimta > c Then
+                If LastColumnIndex > c Then
                     sw.Write(","c)
                 End If
             Next

@@ -450,20 +450,20 @@ Public Class OrganWindow
                                             ' built without the cut, so with a long folder path
                                             ' the summary can list a longer name than the file on
                                             ' disk.
-                                            Dim Filepass As String = FolderDlg.SelectedPath & "\機関紙情報_" & dtmstr & "_" & 機関紙IDList(k).ToString & "_" & 機関紙名List(k + 1)
+                                            Dim Filepath As String = FolderDlg.SelectedPath & "\機関紙情報_" & dtmstr & "_" & 機関紙IDList(k).ToString & "_" & 機関紙名List(k + 1)
                                             'ファイルパス一旦代入
-                                            If Filepass.Length > 212 Then
-                                                Filepass = Filepass.Remove(212)
+                                            If Filepath.Length > 212 Then
+                                                Filepath = Filepath.Remove(212)
                                             End If
                                             'ファイル名リスト
-                                            Filename = Filepass & ".xlsx"
+                                            Filename = Filepath & ".xlsx"
                                             'ショートネームファイル名リスト
                                             shortname = "機関紙情報_" & dtmstr & "_" & 機関紙IDList(k).ToString & "_" & 機関紙名List(k + 1) & ".xlsx"
                                             'シートの名前
-                                            Dim FolderName As String = 購読区分List(z) & "_" & 購読区分内容List(z)
+                                            Dim SheetName As String = 購読区分List(z) & "_" & 購読区分内容List(z)
 
                                             '新しいシートを設定
-                                            sheet = ExPack.Workbook.Worksheets.Add(FolderName)
+                                            sheet = ExPack.Workbook.Worksheets.Add(SheetName)
 
                                             '見出しを書き込む
                                             For col = 0 To DT.Columns.Count() - 1
@@ -725,20 +725,20 @@ Public Class OrganWindow
                                         Dim dtmnow As DateTime = DateTime.Now
                                         Dim dtmstr As String = dtmnow.ToString("yyyyMMdd(ddd)")
 
-                                        Dim Filepass As String = FolderDlg.SelectedPath & "\機関紙情報_" & dtmstr & "_" & 機関紙IDList(k).ToString & "_" & 機関紙名List(k + 1)
+                                        Dim Filepath As String = FolderDlg.SelectedPath & "\機関紙情報_" & dtmstr & "_" & 機関紙IDList(k).ToString & "_" & 機関紙名List(k + 1)
                                         'ファイルパス一旦代入
-                                        If Filepass.Length > 212 Then
-                                            Filepass = Filepass.Remove(212)
+                                        If Filepath.Length > 212 Then
+                                            Filepath = Filepath.Remove(212)
                                         End If
                                         'ファイル名リスト
-                                        Filename = Filepass & ".xlsx"
+                                        Filename = Filepath & ".xlsx"
                                         'ショートネームファイル名リスト
                                         shortname = "機関紙情報_" & dtmstr & "_" & 機関紙IDList(k).ToString & "_" & 機関紙名List(k + 1) & ".xlsx"
                                         'シートの名前
-                                        Dim FolderName As String = "Sheet1"
+                                        Dim SheetName As String = "Sheet1"
 
                                         '新しいシートを設定
-                                        sheet = ExPack.Workbook.Worksheets.Add(FolderName)
+                                        sheet = ExPack.Workbook.Worksheets.Add(SheetName)
 
                                         '見出しを書き込む
                                         For col = 0 To DT.Columns.Count() - 1
@@ -925,19 +925,19 @@ Public Class OrganWindow
                         Next
                         ' The name depends only on the date, so a second run on the same day takes
                         ' the overwrite branch.
-                        Dim Filepass As String = FolderDlg.SelectedPath & "\機関紙情報_" & dtmstr & "_名簿活用DB.xlsx"
+                        Dim Filepath As String = FolderDlg.SelectedPath & "\機関紙情報_" & dtmstr & "_名簿活用DB.xlsx"
                         ' This short form, without the folder, is what the summary lists.
                         Dim Filename As String = "機関紙情報_" & dtmstr & "_名簿活用DB.xlsx"
 
                         'ファイルが存在していれば
-                        If IO.File.Exists(Filepass) Then
+                        If IO.File.Exists(Filepath) Then
 
                             'ファイルが存在していても開いていなければ
                             Try
 
                                 'エクセルワークシートに情報を追加し保存
 
-                                Dim fi As New System.IO.FileInfo(Filepass)
+                                Dim fi As New System.IO.FileInfo(Filepath)
                                 ExPack.SaveAs(fi)
 
                                 保存状態リスト.Add("上書き")
@@ -949,7 +949,7 @@ Public Class OrganWindow
                                 ErrorFlag = True
 
                                 '保存できなかったことをメッセージで伝える
-                                MessageBox.Show(Filepass & vbCrLf & "同名のExcelファイルが開いています。" & vbCrLf &
+                                MessageBox.Show(Filepath & vbCrLf & "同名のExcelファイルが開いています。" & vbCrLf &
                                                 "Excelファイルを閉じてから取り出してください。", "上書きエラー")
 
                             End Try
@@ -958,7 +958,7 @@ Public Class OrganWindow
 
                             'エクセルワークシートに情報を追加し保存
 
-                            Dim fi As New System.IO.FileInfo(Filepass)
+                            Dim fi As New System.IO.FileInfo(Filepath)
                             ExPack.SaveAs(fi)
 
                             保存状態リスト.Add("新規")
@@ -1024,14 +1024,14 @@ Public Class OrganWindow
         Try
 
             ' Only DBfilePath is passed to the new MainWindow.
-            Dim Men As New MainWindow
+            Dim MW As New MainWindow
 
             'To MainWindow
-            Men.DBfilePath = Me.DBfilePath
+            MW.DBfilePath = Me.DBfilePath
 
             ' Show comes before Close. Under WPF's default shutdown mode, closing the last open
             ' window first would end the application.
-            Men.Show()
+            MW.Show()
             Me.Close()
 
         Catch ex As Exception
