@@ -81,8 +81,7 @@ Public Class AffiliationWindow
                             Dim DR As OleDbDataReader = Cmd.ExecuteReader
                             While DR.Read
                                 If DR.IsDBNull(0) = False Then
-                                    Dim Mae As String = ファイル名変換(DR.GetString(0), "〓")
-                                    ファイル名List.Add(Mae)
+                                    ファイル名List.Add(ファイル名変換(DR.GetString(0), "〓"))
                                 End If
                             End While
                             DR.Close()
@@ -98,7 +97,7 @@ Public Class AffiliationWindow
                             Dim DR2 As OleDbDataReader = Cmd.ExecuteReader
                             While DR2.Read
                                 If DR2.IsDBNull(0) = False Then
-                                    組織ID既存List.Add(CInt(DR2.GetInt16(0)))
+                                    組織ID既存List.Add(DR2.GetInt16(0))
                                 End If
                             End While
                             DR2.Close()
@@ -115,7 +114,7 @@ Public Class AffiliationWindow
                             Dim DR3 As OleDbDataReader = Cmd.ExecuteReader
                             While DR3.Read
                                 If DR3.IsDBNull(0) = False Then
-                                    組織ID件数List.Add(CInt(DR3.GetInt16(0)))
+                                    組織ID件数List.Add(DR3.GetInt16(0))
                                 End If
                             End While
                             DR3.Close()

@@ -490,7 +490,6 @@ Class AllWindow
         'DataTableのデータを書き込む
 
         'すべての行について、
-        Dim rowCount As Integer = 0
         ' Every row, including the last, ends with CRLF; a table with no rows still gets its
         ' header line. A null field becomes an empty string through ToString.
         For Each row In DT.Rows
@@ -524,7 +523,6 @@ Class AllWindow
             Next
             '改行する
             SW.Write(vbCrLf)
-            rowCount += 1
         Next
 
         '閉じる
@@ -547,7 +545,7 @@ Class AllWindow
             Dim UpdateFlag As Boolean = True
             ' The copy starts from meibo.mdb beside the executable. If that file is missing,
             ' opening or copying throws into the outer handler.
-            Dim 保存元ファイルパス As String = My.Application.Info.DirectoryPath.ToString & "\meibo.mdb"
+            Dim 保存元ファイルパス As String = My.Application.Info.DirectoryPath & "\meibo.mdb"
 
             Dim FBD As New System.Windows.Forms.FolderBrowserDialog
             FBD.Description = "保存するフォルダを指定してください。"

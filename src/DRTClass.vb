@@ -383,11 +383,10 @@ Public Class DRTClass
 
         ' Chr(13) & Chr(10) puts the question on its own line. With YesNo buttons the result is
         ' either Yes or No.
-        Dim result As MessageBoxResult = MessageBox.Show("保存先にファイルが存在します。" & Chr(13) & Chr(10) & _
+        Return MessageBox.Show("保存先にファイルが存在します。" & Chr(13) & Chr(10) & _
                                                          "ファイル名が同名の場合、データが上書きされますがこのまま保存してもよろしいですか？", _
                                             "ファイルの保存に関する注意", _
                                             System.Windows.MessageBoxButton.YesNo)
-        Return result
 
     End Function
 

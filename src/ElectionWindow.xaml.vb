@@ -4,7 +4,6 @@ Imports System.IO
 Imports System.Windows
 Imports Microsoft.Win32
 Imports OfficeOpenXml
-Imports OfficeOpenXml.FormulaParsing.Excel.Functions.Text
 
 Public Class ElectionWindow
     Private _DBfilePath As String
@@ -229,10 +228,7 @@ Public Class ElectionWindow
                                 If Not selectsql_r2.IsDBNull(0) Then
 
                                     'ファイル名には使用できない文字を代替文字に変換する
-                                    Dim ファイル名_ As String
-                                    ファイル名_ = ファイル名変換(selectsql_r2.GetString(0), "〓")
-
-                                    選挙名_list.Add(ファイル名_)
+                                    選挙名_list.Add(ファイル名変換(selectsql_r2.GetString(0), "〓"))
                                 End If
                             Loop
                             selectsql_r2.Close()
@@ -267,10 +263,7 @@ Public Class ElectionWindow
                                 If Not selectsql_r4.IsDBNull(0) Then
 
                                     'エクセルのシート名には使用できない文字を代替文字に変換する
-                                    Dim ファイル名_ As String
-                                    ファイル名_ = シート名変換(selectsql_r4.GetString(0), "〓")
-
-                                    候補者名_list.Add(ファイル名_)
+                                    候補者名_list.Add(シート名変換(selectsql_r4.GetString(0), "〓"))
                                 End If
                             Loop
                             selectsql_r4.Close()
@@ -571,10 +564,7 @@ Public Class ElectionWindow
                                 If Not selectsql_r3.IsDBNull(0) Then
 
                                     'ファイル名には使用できない文字を代替文字に変換する
-                                    Dim ファイル名_ As String
-                                    ファイル名_ = ファイル名変換(selectsql_r3.GetString(0), "〓")
-
-                                    選挙名_list.Add(ファイル名_)
+                                    選挙名_list.Add(ファイル名変換(selectsql_r3.GetString(0), "〓"))
                                 End If
                             Loop
                             selectsql_r3.Close()

@@ -295,9 +295,7 @@ Public Class OrganWindow
                                 If DR2.IsDBNull(0) = False Then
 
                                     '半角を全角に変換
-                                    Dim ANS_Replace As String = DRTClass.ファイル名変換(DR2.GetString(0), "〓")
-
-                                    機関紙名List.Add(ANS_Replace)
+                                    機関紙名List.Add(DRTClass.ファイル名変換(DR2.GetString(0), "〓"))
 
                                 End If
                             Loop
@@ -328,9 +326,7 @@ Public Class OrganWindow
                                 If DR5.IsDBNull(0) = False Then
 
                                     '半角を全角に変換
-                                    Dim ANS_Replace As String = DRTClass.シート名変換(DR5.GetString(0), "〓")
-
-                                    購読区分内容List.Add(ANS_Replace)
+                                    購読区分内容List.Add(DRTClass.シート名変換(DR5.GetString(0), "〓"))
 
                                 End If
                             Loop
@@ -659,9 +655,7 @@ Public Class OrganWindow
                                 If DR2.IsDBNull(0) = False Then
 
                                     '半角を全角に変換
-                                    Dim ANS_Replace As String = DRTClass.ファイル名変換(DR2.GetString(0), "〓")
-
-                                    機関紙名List.Add(ANS_Replace)
+                                    機関紙名List.Add(DRTClass.ファイル名変換(DR2.GetString(0), "〓"))
 
                                 End If
                             Loop
