@@ -218,7 +218,7 @@ Public Class AffiliationWindow
                                             上書き保存回数 += 1
                                         Catch ex As System.Exception
                                             ErrorFlag = True
-                                            MessageBox.Show(選択Excelパス + Chr(13) + Chr(10) + "同名のExcelファイルが開いています。" + Chr(13) + Chr(10) + "Excelファイルを閉じてから取り出してください。", "上書きエラー")
+                                            MessageBox.Show(選択Excelパス + vbCrLf + "同名のExcelファイルが開いています。" + vbCrLf + "Excelファイルを閉じてから取り出してください。", "上書きエラー")
                                         End Try
                                     Else
                                         '新規保存
@@ -338,7 +338,7 @@ Public Class AffiliationWindow
                                 上書き保存回数 += 1
                             Catch ex As System.Exception
                                 ErrorFlag = True
-                                MessageBox.Show(選択Excelパス + Chr(13) + Chr(10) + "同名のExcelファイルが開いています。" + Chr(13) + Chr(10) + "Excelファイルを閉じてから取り出してください。", "上書きエラー")
+                                MessageBox.Show(選択Excelパス + vbCrLf + "同名のExcelファイルが開いています。" + vbCrLf + "Excelファイルを閉じてから取り出してください。", "上書きエラー")
                             End Try
                         Else
                             Dim xlFinfo As New FileInfo(選択Excelパス)

@@ -381,9 +381,9 @@ Public Class DRTClass
     '上書き保存する場合のメッセージ
     Public Shared Function UpdateFileMsg() As MessageBoxResult
 
-        ' Chr(13) & Chr(10) puts the question on its own line. With YesNo buttons the result is
+        ' vbCrLf puts the question on its own line. With YesNo buttons the result is
         ' either Yes or No.
-        Return MessageBox.Show("保存先にファイルが存在します。" & Chr(13) & Chr(10) & _
+        Return MessageBox.Show("保存先にファイルが存在します。" & vbCrLf & _
                                                          "ファイル名が同名の場合、データが上書きされますがこのまま保存してもよろしいですか？", _
                                             "ファイルの保存に関する注意", _
                                             System.Windows.MessageBoxButton.YesNo)
